@@ -818,8 +818,9 @@ Public Module CoreB
 
         For Each gifFilePath As String In gifFilePaths
             Dim pngFilePath As String = IO.Path.ChangeExtension(gifFilePath, ".png")
-            Using gifImage As Image = Image.FromFile(gifFilePath)
-                gifImage.Save(pngFilePath, Imaging.ImageFormat.Png)
+            ' GDI+ takes a path as it is, so '\' separators become the platform's own first.
+            Using gifImage As Image = Image.FromFile(gifFilePath.Replace("\"c, Path.DirectorySeparatorChar))
+                gifImage.Save(pngFilePath.Replace("\"c, Path.DirectorySeparatorChar), Imaging.ImageFormat.Png)
             End Using
             ' The GIF is deleted only after its PNG is written and the image is disposed, because
             ' Image.FromFile keeps the file locked while the image is alive.
@@ -963,6 +964,10 @@ Public Module CoreB
             Else
                 muteXmlAttribute.Value = "1"
             End If
+        Next
+        ' A transition sound is no media node and cannot be muted, so it is removed.
+        For Each sndAcXmlNode As XmlNode In New List(Of XmlNode)(documentElementXmlNode.SelectNodes("//p:transition/p:sndAc", namespaceManager).Cast(Of XmlNode))
+            sndAcXmlNode.ParentNode.RemoveChild(sndAcXmlNode)
         Next
 
         Dim targetXmlNodes As New Dictionary(Of String, XmlNode)

@@ -61,6 +61,34 @@ Public Class Main
     Private PowerPointApplicationVersion As String
 
     ''' <summary>
+    ''' PowerPointアプリケーションを初期化します.
+    ''' </summary>
+    Private Sub InitializePowerPointApplication()
+        TerminatePowerPointApplication()
+        Try
+            ' CoreA holds the program's PowerPoint Application. A failure leaves
+            ' PowerPointApplication Nothing, which Main_Load reports.
+            PowerPointApplication = CoreA.Application
+            PowerPointApplicationVersion = PowerPointApplication.Version
+        Catch ex As Exception
+            TerminatePowerPointApplication()
+            If TypeOf ex Is StackOverflowException Then Throw
+            If TypeOf ex Is OutOfMemoryException Then Throw
+            If TypeOf ex Is ThreadAbortException Then Throw
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' PowerPointアプリケーションを解放します.
+    ''' </summary>
+    Private Sub TerminatePowerPointApplication()
+        ' Only the reference is dropped. The presentation belongs to the user, so PowerPoint
+        ' stays open.
+        PowerPointApplication = Nothing
+        PowerPointApplicationVersion = Nothing
+    End Sub
+
+    ''' <summary>
     ''' These handlers match PowerPoint Application events and have empty bodies, so any event
     ''' delivered to them has no effect.
     ''' </summary>
