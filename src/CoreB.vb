@@ -1431,8 +1431,9 @@ Public Module CoreB
             Dim durationRegex As New Regex("^\s*Duration: (\d+):(\d+):(\d+).(\d+).*?$", RegexOptions.IgnoreCase Or RegexOptions.Multiline)
             Dim matches As MatchCollection = durationRegex.Matches(standardOutput)
             Dim durations As New List(Of TimeSpan)
+            ' The digits after the seconds are a fraction: ".50" is 500 ms.
             For Each durationMatch As Match In matches
-                durations.Add(New TimeSpan(0, Integer.Parse(durationMatch.Groups(1).Value), Integer.Parse(durationMatch.Groups(2).Value), Integer.Parse(durationMatch.Groups(3).Value), Integer.Parse(durationMatch.Groups(4).Value)))
+                durations.Add(New TimeSpan(0, Integer.Parse(durationMatch.Groups(1).Value), Integer.Parse(durationMatch.Groups(2).Value), Integer.Parse(durationMatch.Groups(3).Value), Integer.Parse(durationMatch.Groups(4).Value.PadRight(3, "0"c).Substring(0, 3))))
             Next
             Dim maxTimespan As TimeSpan = TimeSpan.FromSeconds(0)
             For Each candidate As TimeSpan In durations

@@ -1208,7 +1208,7 @@ Public Class Main
             CoreB.FORCE_KEY_FRAMES(parparaPath_0210,
                              mp4Path_0220,
                              tempTimeSpansCollectionB,
-                             FramePerSecond,
+                             ConfigPPOL14.ParaparaFrameRate,
                              ConfigPPOL14.AudioSamplePerSecond,
                              ConfigPPOL14.AudioChannels)
             CoreB.ADD_CHAPTER_USING_MP4CHAPS(mp4Path_0220, nero2OldPath_0210)
@@ -1674,7 +1674,7 @@ Public Class Main
             CoreB.FORCE_KEY_FRAMES(parparaPath_0210,
                              mp4Path_0220,
                              tempTimeSpansCollectionB,
-                             FramePerSecond,
+                             ConfigPPOL15.ParaparaFrameRate,
                              ConfigPPOL15.AudioSamplePerSecond,
                              ConfigPPOL15.AudioChannels)
             CoreB.ADD_CHAPTER_USING_MP4CHAPS(mp4Path_0220, nero2OldPath_0210)
