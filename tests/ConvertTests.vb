@@ -73,6 +73,14 @@ Public Class ConvertTests
         Return message
     End Function
 
+    ''' <summary>Converts the deck to try from a new dialog; the run must complete.</summary>
+    Private Shared Sub ConvertSampleDeck(Optional version As String = "15.0", Optional transitionDisabled As Boolean = False, Optional audioEnabled As Boolean = False, Optional withParapara As Boolean = False)
+        WriteSampleDeck(DeckPath)
+        Using dialog As New Dialog(DeckPath, version)
+            Assert.Equal("変換が完了しました.", Convert(dialog, transitionDisabled, audioEnabled, withParapara))
+        End Using
+    End Sub
+
     ''' <summary>The .wwm reads as an MP4 with the old guides as its chapters and ends in the
     ''' 'wwmi' and 'wwm ' boxes.</summary>
     Private Shared Function CheckWwm(wwmPath As String, guideFolder As String) As String
@@ -91,10 +99,7 @@ Public Class ConvertTests
 
     <Fact>
     Sub ConvertWithPowerPoint2013()
-        WriteSampleDeck(DeckPath)
-        Using dialog As New Dialog(DeckPath, "15.0")
-            Assert.Equal("変換が完了しました.", Convert(dialog))
-        End Using
+        ConvertSampleDeck()
         Dim mp4Path As String = CheckWwm(WwmPath, "0110")
         Assert.Equal({"Slide 1", "Slide 1-2", "Slide 1 C", "Slide 2 T", "Slide 2-2", "Slide 2 C", "Slide 3 T", "Slide 3 C"}, Titles(mp4Path))
         Assert.Equal("h264" & vbLf, Probe(mp4Path, "-select_streams v:0 -show_entries stream=codec_name -of csv=p=0"))
@@ -102,20 +107,14 @@ Public Class ConvertTests
 
     <Fact>
     Sub ConvertWithPowerPoint2010()
-        WriteSampleDeck(DeckPath)
-        Using dialog As New Dialog(DeckPath, "14.0")
-            Assert.Equal("変換が完了しました.", Convert(dialog))
-        End Using
+        ConvertSampleDeck("14.0")
         Assert.True(File.Exists(Path.Combine(WorkFolder(), "0110", "temp.wmv")))
         Assert.Equal(8, Titles(CheckWwm(WwmPath, "0110")).Length)
     End Sub
 
     <Fact>
     Sub ConvertWithoutTransitions()
-        WriteSampleDeck(DeckPath)
-        Using dialog As New Dialog(DeckPath)
-            Assert.Equal("変換が完了しました.", Convert(dialog, transitionDisabled:=True))
-        End Using
+        ConvertSampleDeck(transitionDisabled:=True)
         Assert.Equal({"Slide 1", "Slide 1-2", "Slide 1 C", "Slide 2 A", "Slide 2-2", "Slide 2 C", "Slide 3 C"}, Titles(CheckWwm(WwmPath, "0110")))
     End Sub
 
@@ -123,10 +122,7 @@ Public Class ConvertTests
     ''' the markers are found, and the marker beeps do not; a deck without sound gives video only.</summary>
     <Fact>
     Sub ConvertWithAudio()
-        WriteSampleDeck(DeckPath)
-        Using dialog As New Dialog(DeckPath)
-            Assert.Equal("変換が完了しました.", Convert(dialog, audioEnabled:=True))
-        End Using
+        ConvertSampleDeck(audioEnabled:=True)
         Dim mp4Path As String = CheckWwm(WwmPath, "0110")
         Assert.Equal("aac" & vbLf, Probe(mp4Path, "-select_streams a -show_entries stream=codec_name -of csv=p=0"))
         Dim wavPath As String = Path.ChangeExtension(mp4Path, ".wav")
@@ -142,10 +138,7 @@ Public Class ConvertTests
 
     <Fact>
     Sub ConvertWithParapara()
-        WriteSampleDeck(DeckPath)
-        Using dialog As New Dialog(DeckPath)
-            Assert.Equal("変換が完了しました.", Convert(dialog, withParapara:=True))
-        End Using
+        ConvertSampleDeck(withParapara:=True)
         CheckWwm(WwmPath, "0110")
         Dim paraparaPath As String = CheckWwm(Path.Combine(Path.GetDirectoryName(WwmPath), "deck(parapara).wwm"), "0210")
         Assert.Equal({"0.000 Slide 1", "0.100 Slide 1-2", "0.300 Slide 1 C", "0.500 Slide 2 T", "1.100 Slide 2-2", "1.300 Slide 2 C", "1.500 Slide 3 T", "1.700 Slide 3 C"}, Chapters(paraparaPath))

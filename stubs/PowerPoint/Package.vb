@@ -3,6 +3,25 @@ Imports System.IO
 
 Namespace Microsoft.Office.Interop.PowerPoint
 
+    ''' <summary>A collection that src/ counts and walks; a walk goes over a copy, so that items
+    ''' can be deleted or moved meanwhile.</summary>
+    Public Class Items(Of T)
+        Implements IEnumerable
+
+        Friend ReadOnly List As New List(Of T)
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return List.Count
+            End Get
+        End Property
+
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return List.ToList().GetEnumerator()
+        End Function
+
+    End Class
+
     Friend Module Package
 
         Public Const P As String = "http://schemas.openxmlformats.org/presentationml/2006/main"

@@ -121,10 +121,9 @@ Namespace Microsoft.Office.Interop.PowerPoint
     End Class
 
     Public Class Slides
-        Implements IEnumerable
+        Inherits Items(Of Slide)
 
         Private ReadOnly Presentation As Presentation
-        Friend ReadOnly List As New List(Of Slide)
 
         ''' <summary>The slides in the order of ppt/presentation.xml p:sldIdLst.</summary>
         Friend Sub New(presentation As Presentation)
@@ -136,21 +135,11 @@ Namespace Microsoft.Office.Interop.PowerPoint
             Next
         End Sub
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List.Count
-            End Get
-        End Property
-
         Default Public ReadOnly Property Item(Index As Integer) As Slide
             Get
                 Return List(Index - 1)
             End Get
         End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return List.ToList().GetEnumerator()
-        End Function
 
     End Class
 

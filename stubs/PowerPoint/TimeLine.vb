@@ -25,29 +25,15 @@ Namespace Microsoft.Office.Interop.PowerPoint
     End Class
 
     Public Class Sequences
-        Implements IEnumerable
-
-        Friend ReadOnly List As New List(Of Sequence)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List.Count
-            End Get
-        End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return List.ToList().GetEnumerator()
-        End Function
-
+        Inherits Items(Of Sequence)
     End Class
 
     Public Class Sequence
-        Implements IEnumerable
+        Inherits Items(Of Effect)
 
         Friend ReadOnly Slide As Slide
         Friend ReadOnly Interactive As Boolean
         Friend SequenceCTn As XmlElement
-        Friend ReadOnly Effects As New List(Of Effect)
 
         Friend Sub New(slide As Slide, sequenceCTn As XmlElement, interactive As Boolean)
             Me.Slide = slide
@@ -55,19 +41,9 @@ Namespace Microsoft.Office.Interop.PowerPoint
             Me.Interactive = interactive
             If sequenceCTn Is Nothing Then Return
             For Each par As XmlElement In SelectElements(sequenceCTn, "p:childTnLst//p:par[p:cTn[@nodeType = 'clickEffect' or @nodeType = 'withEffect' or @nodeType = 'afterEffect']]")
-                Effects.Add(New Effect(Me, par))
+                List.Add(New Effect(Me, par))
             Next
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Effects.Count
-            End Get
-        End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return Effects.ToList().GetEnumerator()
-        End Function
 
         ''' <summary>
         ''' Appends an effect on the shape; only the fade-in (p:set of style.visibility and
@@ -83,7 +59,7 @@ Namespace Microsoft.Office.Interop.PowerPoint
                 "<p:animEffect transition=""in"" filter=""fade""><p:cBhvr><p:cTn id=""{3}"" dur=""500""/><p:tgtEl><p:spTgt spid=""{4}""/></p:tgtEl></p:cBhvr></p:animEffect>" &
                 "</p:childTnLst></p:cTn></p:par>", id, NodeTypeOf(trigger), id + 1, id + 2, Shape.Id))
             Dim newEffect As New Effect(Me, par)
-            Effects.Add(newEffect)
+            List.Add(newEffect)
             Rebuild()
             Return newEffect
         End Function
@@ -114,15 +90,15 @@ Namespace Microsoft.Office.Interop.PowerPoint
         Friend Sub Rebuild()
             Slide.Presentation.Changed()
             If Interactive Then Return
-            Dim list As XmlElement = SelectElement(SequenceCTn, "p:childTnLst")
-            list.RemoveAll()
+            Dim groups As XmlElement = SelectElement(SequenceCTn, "p:childTnLst")
+            groups.RemoveAll()
             Dim clickGroup As XmlElement = Nothing, subGroup As XmlElement = Nothing
             Dim subGroupStart As Integer = 0, subGroupEnd As Integer = 0
-            For Each item As Effect In Effects
+            For Each item As Effect In List
                 Dim nodeType As String = item.CTn.GetAttribute("nodeType")
                 If clickGroup Is Nothing OrElse nodeType = "clickEffect" Then
                     Dim start As String = If(clickGroup Is Nothing AndAlso nodeType <> "clickEffect", String.Format("<p:cond evt=""onBegin"" delay=""0""><p:tn val=""{0}""/></p:cond>", SequenceCTn.GetAttribute("id")), "")
-                    clickGroup = AppendGroup(list, "<p:cond delay=""indefinite""/>" & start)
+                    clickGroup = AppendGroup(groups, "<p:cond delay=""indefinite""/>" & start)
                     subGroup = Nothing
                     subGroupEnd = 0
                 End If
@@ -193,7 +169,7 @@ Namespace Microsoft.Office.Interop.PowerPoint
         ''' <summary>In an interactive sequence the groups left without an effect go too, and the
         ''' sequence itself once it holds none.</summary>
         Public Sub Delete()
-            Sequence.Effects.Remove(Me)
+            Sequence.List.Remove(Me)
             If Not Sequence.Interactive Then
                 Sequence.Rebuild()
                 Return
@@ -205,7 +181,7 @@ Namespace Microsoft.Office.Interop.PowerPoint
                 If list.ParentNode Is Sequence.SequenceCTn OrElse list.SelectSingleNode("*") IsNot Nothing Then Exit Do
                 node = list.ParentNode.ParentNode
             Loop
-            If Sequence.Effects.Count = 0 Then
+            If Sequence.List.Count = 0 Then
                 Dim sequenceElement As XmlNode = Sequence.SequenceCTn.ParentNode
                 sequenceElement.ParentNode.RemoveChild(sequenceElement)
             End If
@@ -213,20 +189,20 @@ Namespace Microsoft.Office.Interop.PowerPoint
         End Sub
 
         Public Sub MoveTo(toPos As Integer)
-            Sequence.Effects.Remove(Me)
-            Sequence.Effects.Insert(toPos - 1, Me)
+            Sequence.List.Remove(Me)
+            Sequence.List.Insert(toPos - 1, Me)
             Sequence.Rebuild()
         End Sub
 
         Public Sub MoveBefore(Effect As Effect)
-            Sequence.Effects.Remove(Me)
-            Sequence.Effects.Insert(Sequence.Effects.IndexOf(Effect), Me)
+            Sequence.List.Remove(Me)
+            Sequence.List.Insert(Sequence.List.IndexOf(Effect), Me)
             Sequence.Rebuild()
         End Sub
 
         Public Sub MoveAfter(Effect As Effect)
-            Sequence.Effects.Remove(Me)
-            Sequence.Effects.Insert(Sequence.Effects.IndexOf(Effect) + 1, Me)
+            Sequence.List.Remove(Me)
+            Sequence.List.Insert(Sequence.List.IndexOf(Effect) + 1, Me)
             Sequence.Rebuild()
         End Sub
 
