@@ -68,8 +68,13 @@ Public Class ConvertTests
             dialog.Invoke(Sub() If form.StatusLabel.Visible AndAlso form.StatusLabel.Text.Contains("%") Then progress = Math.Max(progress, form.StatusProgressBar.Value))
         Loop
         Assert.True(progress > 0, "the progress bar did not move: " & message)
-        Thread.Sleep(2000)
-        dialog.Invoke(Sub() Assert.True(Not form.IsDisposed AndAlso form.ConvertButton.Enabled AndAlso form.CloseButton.Enabled AndAlso form.SettingsGroupBox.Enabled AndAlso Not form.StatusLabel.Visible))
+        Dim unlocked As Boolean = False
+        For i As Integer = 1 To 300
+            dialog.Invoke(Sub() unlocked = form.ConvertButton.Enabled AndAlso form.CloseButton.Enabled AndAlso form.SettingsGroupBox.Enabled AndAlso Not form.StatusLabel.Visible)
+            If unlocked Then Exit For
+            Thread.Sleep(100)
+        Next
+        Assert.True(unlocked, "the controls stayed locked")
         Return message
     End Function
 
@@ -102,6 +107,10 @@ Public Class ConvertTests
         ConvertSampleDeck()
         Dim mp4Path As String = CheckWwm(WwmPath, "0110")
         Assert.Equal({"Slide 1", "Slide 1-2", "Slide 1 C", "Slide 2 T", "Slide 2-2", "Slide 2 C", "Slide 3 T", "Slide 3 C"}, Titles(mp4Path))
+        Dim times As Double() = Chapters(mp4Path).Select(Function(line) Double.Parse(line.Split(" "c)(0), Globalization.CultureInfo.InvariantCulture)).ToArray()
+        For Each expected In {0, 2, 5, 7, 14.25, 16.75, 18.75, 21.75}.Select(Function(time, i) (time, i))
+            Assert.InRange(times(expected.i), expected.time - 0.05, expected.time + 0.05)
+        Next
         Assert.Equal("h264" & vbLf, Probe(mp4Path, "-select_streams v:0 -show_entries stream=codec_name -of csv=p=0"))
     End Sub
 
