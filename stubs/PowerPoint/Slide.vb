@@ -161,7 +161,7 @@ Namespace Microsoft.Office.Interop.PowerPoint
         ''' <summary>The effect is any child of p:transition but p:sndAc and p:extLst.</summary>
         Private ReadOnly Property EffectElements As List(Of XmlElement)
             Get
-                Return SelectElements(Slide.Document, "/p:sld/p:transition/*[not(self::p:sndAc or self::p:extLst)] | /p:sld/mc:AlternateContent/*/p:transition/*[not(self::p:sndAc or self::p:extLst)]")
+                Return Transitions.SelectMany(Function(transition) SelectElements(transition, "*[not(self::p:sndAc or self::p:extLst)]")).ToList()
             End Get
         End Property
 
