@@ -342,7 +342,7 @@ Partial Class Main
         'WwmSaveFileDialog
         '
         Me.WwmSaveFileDialog.DefaultExt = "wwm"
-        Me.WwmSaveFileDialog.Filter = "WWM形式ファイル (*.wwm)|wwm"
+        Me.WwmSaveFileDialog.Filter = "WWM形式ファイル (*.wwm)|*.wwm"
         Me.WwmSaveFileDialog.RestoreDirectory = True
         Me.WwmSaveFileDialog.SupportMultiDottedExtensions = True
         Me.WwmSaveFileDialog.Title = "保存先の選択"

@@ -83,7 +83,7 @@ Public Class StartTests
             Assert.Equal(Path.ChangeExtension(DeckPath, ".wwm"), ChooseOutputFile(dialog, chosenPath, False))
         End Using
         Using dialog As New Dialog(DeckPath)
-            Assert.Equal(chosenPath, ChooseOutputFile(dialog, chosenPath, True))
+            Assert.Equal(chosenPath, ChooseOutputFile(dialog, "chosen", True))
         End Using
     End Sub
 
