@@ -659,7 +659,7 @@ Public Module CoreB
 
             riffFormat = Encoding.ASCII.GetBytes("WAVE")
             chunkID = Encoding.ASCII.GetBytes("RIFF")
-            chunkSize = CUInt(8 + subchunk1Size + 4 + 4 + subchunk2Size)
+            chunkSize = CUInt(4 + 8 + subchunk1Size + 8 + subchunk2Size)
 
             CreateParentDirectoryIfNotExists(wavFilePath)
             ' OpenOrCreate together with SetLength(0) truncates anything already at the path.
@@ -1555,9 +1555,9 @@ Public Module CoreB
                     Case GuideType.Slide
                         Return String.Format("Slide {0}", Me.SlideIndex)
                     Case GuideType.SlideAnimationAuto
-                        Return String.Format("Slide {0} Animation Auto", Me.SlideIndex, Me.AnimationIndex)
+                        Return String.Format("Slide {0} Animation Auto {1}", Me.SlideIndex, Me.AnimationIndex)
                     Case GuideType.SlideAnimation
-                        Return String.Format("Slide {0} Animation", Me.SlideIndex, Me.AnimationIndex)
+                        Return String.Format("Slide {0} Animation {1}", Me.SlideIndex, Me.AnimationIndex)
                     Case GuideType.SlideAnimationEnd
                         Return String.Format("Slide {0} Animation End", Me.SlideIndex)
                     Case GuideType.PresentationEnd

@@ -396,6 +396,9 @@ Public Class Main
             ConvertLastCode = 4
             ConvertLastException = ex
         End Try
+        ' A run that stopped early leaves its animator running; it is stopped before the status
+        ' is hidden, so it writes nothing into the next run's display.
+        AbortUpdateStatusValue()
         ' The handlers marshal to the UI thread with Invoke and show a modal MessageBox. This
         ' thread waits until the user dismisses it, and only then hides the status and unlocks the
         ' controls.

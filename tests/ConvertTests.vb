@@ -154,8 +154,8 @@ Public Class ConvertTests
         Assert.Equal("5/1,11" & vbLf, Probe(paraparaPath, "-select_streams v:0 -count_frames -show_entries stream=r_frame_rate,nb_read_frames -of csv=p=0"))
     End Sub
 
-    ''' <summary>A run that fails (the output folder is a file) shows the error with the exception
-    ''' text and leaves the dialog usable.</summary>
+    ''' <summary>A run that fails (the output folder is a file, a tool is missing) shows the error
+    ''' with the exception text, leaves the status still and the dialog usable.</summary>
     <Fact>
     Sub ConvertFailureShowsTheError()
         WriteSampleDeck(DeckPath)
@@ -165,6 +165,15 @@ Public Class ConvertTests
             Assert.StartsWith("エラーの発生により変換を中断しました." & vbCrLf & vbCrLf, message)
             Assert.Contains("PPTX2WWM.Main.Convert", message)
             dialog.Invoke(Sub() dialog.Form.SaveFilePathTextBox.Text = WwmPath)
+            Dim mp4chaps As String = CoreA.FILE_PATH_OF_MP4CHAPS_EXE
+            File.Move(mp4chaps, mp4chaps & ".gone")
+            Try
+                Assert.Contains("ADD_CHAPTER_USING_MP4CHAPS", Convert(dialog))
+            Finally
+                File.Move(mp4chaps & ".gone", mp4chaps)
+            End Try
+            Thread.Sleep(1500)
+            dialog.Invoke(Sub() Assert.Equal(0, dialog.Form.StatusProgressBar.Value))
             Assert.Equal("変換が完了しました.", Convert(dialog))
         End Using
     End Sub

@@ -59,13 +59,13 @@ Public Class MarkerTests
         Dim deckPath As String = Path.Combine(Folder, "deck.pptx"), pptxPath As String = Path.Combine(Folder, "temp.pptx")
         WriteSampleDeck(deckPath)
         Dim guides = PrepareMarkers(deckPath, pptxPath, version)
-        Assert.Equal({"Slide 1", "Slide 1 Animation", "Slide 1 Animation End", "Slide 2 Transition", "Slide 2", "Slide 2 Animation Auto", "Slide 2 Animation", "Slide 2 Animation End", "Slide 3 Transition", "Slide 3", "Presentation End"},
+        Assert.Equal({"Slide 1", "Slide 1 Animation 1", "Slide 1 Animation End", "Slide 2 Transition", "Slide 2", "Slide 2 Animation Auto 1", "Slide 2 Animation 2", "Slide 2 Animation End", "Slide 3 Transition", "Slide 3", "Presentation End"},
                      guides.Select(Function(guide) guide.Title))
         Assert.Equal(3, Nodes(Part(pptxPath, "ppt/presentation.xml"), "//p:sldId").Count)
         Dim slide2 As XmlDocument = Part(pptxPath, "ppt/slides/slide2.xml")
         Assert.Equal(0, Nodes(slide2, "//p:cTn[@nodeType = 'interactiveSeq' or @presetClass = 'mediacall']").Count)
-        Dim expected As New List(Of String) From {"(SPACE):afterEffect", "Slide 2:clickEffect", "(SPACE):afterEffect", "Slide 2 Animation Auto:clickEffect", "Shape 2:afterEffect", "(SPACE):afterEffect",
-            "Slide 2 Animation:clickEffect", "Shape 3:afterEffect", "(SPACE):afterEffect", "Slide 2 Animation End:clickEffect", "(SPACE):afterEffect", "Slide 3 Transition:clickEffect"}
+        Dim expected As New List(Of String) From {"(SPACE):afterEffect", "Slide 2:clickEffect", "(SPACE):afterEffect", "Slide 2 Animation Auto 1:clickEffect", "Shape 2:afterEffect", "(SPACE):afterEffect",
+            "Slide 2 Animation 2:clickEffect", "Shape 3:afterEffect", "(SPACE):afterEffect", "Slide 2 Animation End:clickEffect", "(SPACE):afterEffect", "Slide 3 Transition:clickEffect"}
         If version = "14.0" Then expected.RemoveAt(2)
         Assert.Equal(expected, MainSequence(slide2))
     End Sub
@@ -78,6 +78,7 @@ Public Class MarkerTests
         WriteSampleDeck(deckPath)
         Dim guides = PrepareMarkers(deckPath, pptxPath, "15.0")
         CoreB.GENERATE_MARKER_SOUND(Path.Combine(Folder, "beep.wav"), 44100, 0.2F, 1225, -32768, 32767)
+        Assert.Equal(CUInt(New FileInfo(Path.Combine(Folder, "beep.wav")).Length - 8), BitConverter.ToUInt32(File.ReadAllBytes(Path.Combine(Folder, "beep.wav")), 4))
         CoreB.UNPACK_PPTX(pptxPath, Path.Combine(Folder, "unpacked"))
         CoreB.MODIFY_MEDIA_IMAGES(Path.Combine(Folder, "unpacked"))
         CoreB.DOPE_MARKER_SOUNDS(Path.Combine(Folder, "unpacked"), Path.Combine(Folder, "beep.wav"))
