@@ -695,12 +695,12 @@ Public Module CoreB
             ' 7-Zip takes the output folder attached to -o with no space, and -y answers yes to
             ' every prompt.
             Dim arguments As String = String.Format("x -y ""{0}"" -o""{1}""", pptxFilePath, pptxDirectoryPath)
-            Dim displayedText As String = ""
-            Dim standardOutput As String = ""
+            Dim workingDirectory As String = ""
             Dim standardError As String = ""
+            Dim standardOutput As String = ""
             Dim exitCode As Integer = 0
             CreateParentDirectoryIfNotExists(pptxDirectoryPath)
-            EXECUTE_7ZA_EXE(arguments, displayedText, standardOutput, standardError, exitCode)
+            EXECUTE_7ZA_EXE(arguments, workingDirectory, standardError, standardOutput, exitCode)
 
             If exitCode <> 0 Then
                 Throw New Exception
@@ -1117,12 +1117,12 @@ Public Module CoreB
             ' Each top-level entry is passed separately instead of the directory itself. That way
             ' the archive root is the package root and not a folder named after the directory.
             Dim arguments As String = String.Format("a -tzip ""{0}"" {1}", pptxFilePath, quotedFileSystemEntries)
-            Dim displayedText As String = ""
-            Dim standardOutput As String = ""
+            Dim workingDirectory As String = ""
             Dim standardError As String = ""
+            Dim standardOutput As String = ""
             Dim exitCode As Integer = 0
             CreateParentDirectoryIfNotExists(pptxFilePath)
-            EXECUTE_7ZA_EXE(arguments, displayedText, standardOutput, standardError, exitCode)
+            EXECUTE_7ZA_EXE(arguments, workingDirectory, standardError, standardOutput, exitCode)
 
             If exitCode <> 0 Then
                 Throw New Exception
@@ -1189,12 +1189,12 @@ Public Module CoreB
             DeleteFileIfExists(mp4FilePath)
             ' H.264 in yuv420p with AAC audio at frame rate r, sample rate ar and ac channels.
             Dim arguments As String = String.Format("-y -i ""{0}"" -f mp4 -vcodec libx264 -r {1} -coder 1 -pix_fmt yuv420p -acodec libvo_aacenc -ar {2} -ac {3} -qscale 0 ""{4}""", wmvFilePath, r, ar, ac, mp4FilePath)
-            Dim displayedText As String = ""
-            Dim standardOutput As String = ""
+            Dim workingDirectory As String = ""
             Dim standardError As String = ""
+            Dim standardOutput As String = ""
             Dim exitCode As Integer = 0
             CreateParentDirectoryIfNotExists(mp4FilePath)
-            EXECUTE_FFMPEG_EXE(arguments, displayedText, standardOutput, standardError, exitCode)
+            EXECUTE_FFMPEG_EXE(arguments, workingDirectory, standardError, standardOutput, exitCode)
 
             If exitCode <> 0 Then
                 Throw New Exception
@@ -1211,12 +1211,12 @@ Public Module CoreB
             DeleteFileIfExists(wavFilePath)
             ' pcm_s16le with ac = 2 gives the 4-byte frames that ANALYZE_MARKER_SOUNDS reads.
             Dim arguments As String = String.Format("-y -i ""{0}"" -f wav -vn -acodec pcm_s16le -ar {1} -ac {2} -qscale 0 ""{3}""", mp4FilePath, ar, ac, wavFilePath)
-            Dim displayedText As String = ""
-            Dim standardOutput As String = ""
+            Dim workingDirectory As String = ""
             Dim standardError As String = ""
+            Dim standardOutput As String = ""
             Dim exitCode As Integer = 0
             CreateParentDirectoryIfNotExists(wavFilePath)
-            EXECUTE_FFMPEG_EXE(arguments, displayedText, standardOutput, standardError, exitCode)
+            EXECUTE_FFMPEG_EXE(arguments, workingDirectory, standardError, standardOutput, exitCode)
 
             If exitCode <> 0 Then
                 Throw New Exception
@@ -1423,13 +1423,13 @@ Public Module CoreB
         Try
             ThrowExceptionIfNotFoundFile(filePath)
             Dim arguments As String = String.Format("-i ""{0}""", filePath)
-            Dim displayedText As String = ""
-            Dim standardOutput As String = ""
+            Dim workingDirectory As String = ""
             Dim standardError As String = ""
+            Dim standardOutput As String = ""
             Dim exitCode As Integer = 0
-            EXECUTE_FFMPEG_EXE(arguments, displayedText, standardOutput, standardError, exitCode)
+            EXECUTE_FFMPEG_EXE(arguments, workingDirectory, standardError, standardOutput, exitCode)
             Dim durationRegex As New Regex("^\s*Duration: (\d+):(\d+):(\d+).(\d+).*?$", RegexOptions.IgnoreCase Or RegexOptions.Multiline)
-            Dim matches As MatchCollection = durationRegex.Matches(standardOutput)
+            Dim matches As MatchCollection = durationRegex.Matches(standardError)
             Dim durations As New List(Of TimeSpan)
             ' The digits after the seconds are a fraction: ".50" is 500 ms.
             For Each durationMatch As Match In matches
@@ -1672,12 +1672,12 @@ Public Module CoreB
 
             ' Copies the stream without re-encoding; -an leaves the audio out.
             Dim arguments As String = String.Format("-y -i ""{0}"" -f mp4 -vcodec copy -an ""{1}""", mp4FilePath, mp4VideoFilePath)
-            Dim displayedText As String = ""
-            Dim standardOutput As String = ""
+            Dim workingDirectory As String = ""
             Dim standardError As String = ""
+            Dim standardOutput As String = ""
             Dim exitCode As Integer = 0
             CreateParentDirectoryIfNotExists(mp4VideoFilePath)
-            EXECUTE_FFMPEG_EXE(arguments, displayedText, standardOutput, standardError, exitCode)
+            EXECUTE_FFMPEG_EXE(arguments, workingDirectory, standardError, standardOutput, exitCode)
 
             If exitCode <> 0 Then
                 Throw New Exception
@@ -1698,14 +1698,14 @@ Public Module CoreB
             ThrowExceptionIfNotFoundFile(mp4FilePath)
 
             Dim arguments As String = String.Format("-i ""{0}""", mp4FilePath)
-            Dim displayedText As String = ""
-            Dim standardOutput As String = ""
+            Dim workingDirectory As String = ""
             Dim standardError As String = ""
+            Dim standardOutput As String = ""
             Dim exitCode As Integer = 0
-            EXECUTE_FFMPEG_EXE(arguments, displayedText, standardOutput, standardError, exitCode)
+            EXECUTE_FFMPEG_EXE(arguments, workingDirectory, standardError, standardOutput, exitCode)
 
             Dim audioStreamRegex As New Regex("^\s*Stream .*: Audio: .*$", RegexOptions.IgnoreCase Or RegexOptions.Multiline)
-            Dim matches As MatchCollection = audioStreamRegex.Matches(standardOutput)
+            Dim matches As MatchCollection = audioStreamRegex.Matches(standardError)
             retval = (matches.Count > 0)
         Catch ex As ThreadAbortException
             Throw
@@ -1720,12 +1720,12 @@ Public Module CoreB
             DeleteFileIfExists(mp4AudioFilePath)
 
             Dim arguments As String = String.Format("-y -i ""{0}"" -f mp4 -vn -acodec copy ""{1}""", mp4FilePath, mp4AudioFilePath)
-            Dim displayedText As String = ""
-            Dim standardOutput As String = ""
+            Dim workingDirectory As String = ""
             Dim standardError As String = ""
+            Dim standardOutput As String = ""
             Dim exitCode As Integer = 0
             CreateParentDirectoryIfNotExists(mp4AudioFilePath)
-            EXECUTE_FFMPEG_EXE(arguments, displayedText, standardOutput, standardError, exitCode)
+            EXECUTE_FFMPEG_EXE(arguments, workingDirectory, standardError, standardOutput, exitCode)
 
             If exitCode <> 0 Then
                 Throw New Exception
@@ -1744,12 +1744,12 @@ Public Module CoreB
 
             ' Joins the video-only and audio-only files without re-encoding.
             Dim arguments As String = String.Format("-y -i ""{0}"" -i ""{1}"" -f mp4 -vcodec copy -acodec copy ""{2}""", mp4VideoFilePath, mp4AudioFilePath, mp4FilePath)
-            Dim displayedText As String = ""
-            Dim standardOutput As String = ""
+            Dim workingDirectory As String = ""
             Dim standardError As String = ""
+            Dim standardOutput As String = ""
             Dim exitCode As Integer = 0
             CreateParentDirectoryIfNotExists(mp4FilePath)
-            EXECUTE_FFMPEG_EXE(arguments, displayedText, standardOutput, standardError, exitCode)
+            EXECUTE_FFMPEG_EXE(arguments, workingDirectory, standardError, standardOutput, exitCode)
 
             If exitCode <> 0 Then
                 Throw New Exception
@@ -1782,12 +1782,12 @@ Public Module CoreB
             ' to seek to. The comma list is passed without quotes, so FormatTime must not produce
             ' spaces.
             Dim arguments As String = String.Format("-y -i ""{0}"" -force_key_frames {1} -f mp4 -vcodec libx264 -r {2} -coder 1 -pix_fmt yuv420p -acodec libvo_aacenc -ar {3} -ac {4} -qscale 0 ""{5}""", mp4FilePath, forceKeyFrames, r, ar, ac, mp4KeyFramesForcedFilePath)
-            Dim displayedText As String = ""
-            Dim standardOutput As String = ""
+            Dim workingDirectory As String = ""
             Dim standardError As String = ""
+            Dim standardOutput As String = ""
             Dim exitCode As Integer = 0
             CreateParentDirectoryIfNotExists(mp4KeyFramesForcedFilePath)
-            EXECUTE_FFMPEG_EXE(arguments, displayedText, standardOutput, standardError, exitCode)
+            EXECUTE_FFMPEG_EXE(arguments, workingDirectory, standardError, standardOutput, exitCode)
 
             If exitCode <> 0 Then
                 Throw New Exception
@@ -1804,11 +1804,11 @@ Public Module CoreB
             ThrowExceptionIfNotFoundFile(txtChapterFilePath)
 
             Dim arguments As String = String.Format("""{0}"" -chap ""{1}""", mp4FilePath, txtChapterFilePath)
-            Dim displayedText As String = ""
-            Dim standardOutput As String = ""
+            Dim workingDirectory As String = ""
             Dim standardError As String = ""
+            Dim standardOutput As String = ""
             Dim exitCode As Integer = 0
-            EXECUTE_MP4BOX_EXE(arguments, displayedText, standardOutput, standardError, exitCode)
+            EXECUTE_MP4BOX_EXE(arguments, workingDirectory, standardError, standardOutput, exitCode)
 
             If exitCode <> 0 Then
                 Throw New Exception
@@ -1832,11 +1832,11 @@ Public Module CoreB
             CopyFile(txtChapterFilePath, tempTxtFilePath)
 
             Dim argument As String = String.Format("-i -z ""{0}""", mp4FilePath)
-            Dim displayedText As String = ""
-            Dim standardOutput As String = ""
+            Dim workingDirectory As String = ""
             Dim standardError As String = ""
+            Dim standardOutput As String = ""
             Dim exitCode As Integer = 0
-            EXECUTE_MP4CHAPS_EXE(argument, displayedText, standardOutput, standardError, exitCode)
+            EXECUTE_MP4CHAPS_EXE(argument, workingDirectory, standardError, standardOutput, exitCode)
 
             If exitCode <> 0 Then
                 Throw New Exception
@@ -2320,11 +2320,11 @@ Public Module CoreB
                 Dim frameTime As TimeSpan = timespans.Item(i)
                 Dim tempFilePath As String = CombinePath(pngDirectoryPath, "temp.png")
                 Dim arguments As String = String.Format("-y -i ""{0}"" -ss {1} -vframes 1 -f image2 -c:v png ""{2}""", mp4FilePath, FormatTime(frameTime), tempFilePath)
-                Dim displayedText As String = ""
-                Dim standardOutput As String = ""
+                Dim workingDirectory As String = ""
                 Dim standardError As String = ""
+                Dim standardOutput As String = ""
                 Dim exitCode As Integer = 0
-                EXECUTE_FFMPEG_EXE(arguments, displayedText, standardOutput, standardError, exitCode)
+                EXECUTE_FFMPEG_EXE(arguments, workingDirectory, standardError, standardOutput, exitCode)
 
                 If exitCode <> 0 Then
                     Throw New Exception
@@ -2349,12 +2349,12 @@ Public Module CoreB
             ' sequence, shown at framerate images per second.
             Dim globFileName As String = CombinePath(pngDirectoryPath, "%08d.png")
             Dim arguments As String = String.Format("-y -f image2 -framerate {0} -start_number 0 -i ""{1}"" -f mp4 -qscale 0 ""{2}""", framerate, globFileName, mp4FilePath)
-            Dim displayedText As String = ""
-            Dim standardOutput As String = ""
+            Dim workingDirectory As String = ""
             Dim standardError As String = ""
+            Dim standardOutput As String = ""
             Dim exitCode As Integer = 0
             CreateParentDirectoryIfNotExists(mp4FilePath)
-            EXECUTE_FFMPEG_EXE(arguments, displayedText, standardOutput, standardError, exitCode)
+            EXECUTE_FFMPEG_EXE(arguments, workingDirectory, standardError, standardOutput, exitCode)
 
             If exitCode <> 0 Then
                 Throw New Exception
