@@ -322,7 +322,7 @@ Public Module CoreB
     ''' Rewrites every slide's main sequence so that each chapter point starts with a click on an
     ''' invisible marker effect, and returns one guide per chapter in playback order. Guide 0 is the
     ''' start of the video and has no marker. Every later guide belongs to exactly one marker
-    ''' effect, which DOPE_MARKER_SOUNDS later gives a beep. MARGE_GUIDES pairs guides with detected
+    ''' effect, which DOPE_MARKER_SOUNDS later gives a beep. MERGE_GUIDES pairs guides with detected
     ''' beeps by position, so the order of the guides.Add calls here must match the order in which
     ''' the markers play.
     ''' </summary>
@@ -1467,15 +1467,15 @@ Public Module CoreB
     ''' and drops the surplus of the longer list. A missed or extra beep therefore moves every later
     ''' guide onto a neighbour's time.
     ''' </summary>
-    Public Function MARGE_GUIDES(ByVal guides As GuideCollection, ByVal timespans As TimeSpanCollection) As GuideCollection
+    Public Function MERGE_GUIDES(ByVal guides As GuideCollection, ByVal timespans As TimeSpanCollection) As GuideCollection
         Dim count As Integer = Math.Min(guides.Count, timespans.Count)
-        Dim margedGuides As New GuideCollection
+        Dim mergedGuides As New GuideCollection
         For i As Integer = 0 To count - 1
             Dim sourceGuide As Guide = guides.Item(i)
             Dim beginTime As TimeSpan = timespans.Item(i)
-            margedGuides.Add(sourceGuide.Type, sourceGuide.SlideIndex, sourceGuide.AnimationIndex, beginTime)
+            mergedGuides.Add(sourceGuide.Type, sourceGuide.SlideIndex, sourceGuide.AnimationIndex, beginTime)
         Next
-        Return margedGuides
+        Return mergedGuides
     End Function
 
 
@@ -1491,7 +1491,7 @@ Public Module CoreB
 
     ''' <summary>
     ''' One chapter point: the kind of step, its slide and animation index, and its begin time in
-    ''' the final video. The begin time is zero until MARGE_GUIDES or TO_PARAPARA_GUIDES sets it.
+    ''' the final video. The begin time is zero until MERGE_GUIDES or TO_PARAPARA_GUIDES sets it.
     ''' </summary>
     Public Class Guide
         Private _Type As GuideType

@@ -987,7 +987,7 @@ Public Class Main
 
         'guidesを"0110\guides.txt"に保存する.
         Dim GuideCollectionB As CoreB.GuideCollection
-        GuideCollectionB = CoreB.MARGE_GUIDES(GuideCollectionA, TimeSpansCollection)
+        GuideCollectionB = CoreB.MERGE_GUIDES(GuideCollectionA, TimeSpansCollection)
 
         Dim doramichanPath_0110, guidesPath_0110, nero1Path_0110, nero2Path_0110, quicktimePath_0110 As String
         guidesPath_0110 = CoreA.CombinePath(workPath2, "0110\guides.txt")
@@ -1481,7 +1481,7 @@ Public Class Main
 
         'guidesを"0110\guides.txt"に保存する.
         Dim GuideCollectionB As CoreB.GuideCollection
-        GuideCollectionB = CoreB.MARGE_GUIDES(GuideCollectionA, TimeSpansCollection)
+        GuideCollectionB = CoreB.MERGE_GUIDES(GuideCollectionA, TimeSpansCollection)
 
         Dim doramichanPath_0110, guidesPath_0110, nero1Path_0110, nero2Path_0110, quicktimePath_0110 As String
         guidesPath_0110 = CoreA.CombinePath(workPath2, "0110\guides.txt")

@@ -64,7 +64,7 @@ Public Class GuideTests
         guides.Add(GuideType.SlideAnimation, 1, 1, TimeSpan.Zero)
         guides.Add(GuideType.PresentationEnd, 0, 0, TimeSpan.Zero)
         Assert.Equal({"Slide" & vbTab & "1" & vbTab & "0" & vbTab & "0.000", "SlideAnimation" & vbTab & "1" & vbTab & "1" & vbTab & "10.000"},
-                     MARGE_GUIDES(guides, times).Select(Function(guide) guide.ToString()))
+                     MERGE_GUIDES(guides, times).Select(Function(guide) guide.ToString()))
     End Sub
 
     Private Shared Function Guides(ParamArray items As (Type As GuideType, Slide As Integer, Animation As Integer)()) As GuideCollection
