@@ -1130,10 +1130,10 @@ Public Class Main
 
         If WithParapara Then
 
-            Dim parparaFilePath As String
+            Dim paraparaFilePath As String
             ' Flipbook output sits beside the WWM file, e.g. C:\x\deck.wwm gives
             ' C:\x\deck(parapara).wwm.
-            parparaFilePath = _
+            paraparaFilePath = _
                 Path.GetDirectoryName(WwmSaveFilePath) + "\" + _
                 Path.GetFileNameWithoutExtension(WwmSaveFilePath) + "(parapara)" + _
                 Path.GetExtension(WwmSaveFilePath)
@@ -1154,10 +1154,10 @@ Public Class Main
             '状態表示の徐々に更新を開始する.
             StartUpdateStatusValue(80, 90, 11)
 
-            Dim parparaPath_0210 As String
-            parparaPath_0210 = CoreA.CombinePath(workPath2, "0210\temp.mp4")
+            Dim paraparaPath_0210 As String
+            paraparaPath_0210 = CoreA.CombinePath(workPath2, "0210\temp.mp4")
             ' ParaparaFrameRate (5) is passed for both rate arguments.
-            CoreB.COMBINE_PNG(temporaryDirectory_0200, parparaPath_0210, ConfigPPOL14.ParaparaFrameRate, ConfigPPOL14.ParaparaFrameRate)
+            CoreB.COMBINE_PNG(temporaryDirectory_0200, paraparaPath_0210, ConfigPPOL14.ParaparaFrameRate, ConfigPPOL14.ParaparaFrameRate)
 
             'GuideCollectionBをGuideCollectionCに変換する.
             Dim GuideCollectionC As CoreB.GuideCollection
@@ -1171,7 +1171,7 @@ Public Class Main
             quicktimePath_0210 = CoreA.CombinePath(workPath2, "0210\guides_quicktime.txt")
             doramichanPath_0210 = CoreA.CombinePath(workPath2, "0210\guides_doramichan.txt")
 
-            'parparaGuidesPathにGuideCollectionCを書き込む.
+            'paraparaGuidesPathにGuideCollectionCを書き込む.
             CoreA.WriteAllText(guidesPath_0210, GuideCollectionC.ToString(), False)
             CoreA.WriteAllText(nero1Path_0210, GuideCollectionC.ToNero1(), False)
             CoreA.WriteAllText(nero2Path_0210, GuideCollectionC.ToNero2(), False)
@@ -1208,7 +1208,7 @@ Public Class Main
 
             Dim mp4Path_0220 As String
             mp4Path_0220 = CoreA.CombinePath(workPath2, "0220\temp.mp4")
-            CoreB.FORCE_KEY_FRAMES(parparaPath_0210,
+            CoreB.FORCE_KEY_FRAMES(paraparaPath_0210,
                              mp4Path_0220,
                              tempTimeSpansCollectionB,
                              ConfigPPOL14.ParaparaFrameRate,
@@ -1226,11 +1226,11 @@ Public Class Main
             '状態の更新.
             UpdateStatusValue(100)
 
-            'parparaFilePathを削除する.
-            CoreA.DeleteFileIfExists(parparaFilePath)
+            'paraparaFilePathを削除する.
+            CoreA.DeleteFileIfExists(paraparaFilePath)
 
-            'mp4Path_0220をparparaFilePathにコピーする.
-            CoreA.CopyFile(mp4Path_0220, parparaFilePath)
+            'mp4Path_0220をparaparaFilePathにコピーする.
+            CoreA.CopyFile(mp4Path_0220, paraparaFilePath)
 
             '状態表示の徐々に更新を中止する.
             AbortUpdateStatusValue()
@@ -1597,8 +1597,8 @@ Public Class Main
 
         If WithParapara Then
 
-            Dim parparaFilePath As String
-            parparaFilePath = _
+            Dim paraparaFilePath As String
+            paraparaFilePath = _
                 Path.GetDirectoryName(WwmSaveFilePath) + "\" + _
                 Path.GetFileNameWithoutExtension(WwmSaveFilePath) + "(parapara)" + _
                 Path.GetExtension(WwmSaveFilePath)
@@ -1619,9 +1619,9 @@ Public Class Main
             '状態表示の徐々に更新を開始する.
             StartUpdateStatusValue(80, 90, 11)
 
-            Dim parparaPath_0210 As String
-            parparaPath_0210 = CoreA.CombinePath(workPath2, "0210\temp.mp4")
-            CoreB.COMBINE_PNG(temporaryDirectory_0200, parparaPath_0210, ConfigPPOL15.ParaparaFrameRate, ConfigPPOL15.ParaparaFrameRate)
+            Dim paraparaPath_0210 As String
+            paraparaPath_0210 = CoreA.CombinePath(workPath2, "0210\temp.mp4")
+            CoreB.COMBINE_PNG(temporaryDirectory_0200, paraparaPath_0210, ConfigPPOL15.ParaparaFrameRate, ConfigPPOL15.ParaparaFrameRate)
             '状態の更新.
             AbortUpdateStatusValue()
             UpdateStatusValue(95)
@@ -1638,7 +1638,7 @@ Public Class Main
             doramichanPath_0210 = CoreA.CombinePath(workPath2, "0210\guides_doramichan.txt")
 
 
-            'parparaGuidesPathにGuideCollectionCを書き込む.
+            'paraparaGuidesPathにGuideCollectionCを書き込む.
             CoreA.WriteAllText(guidesPath_0210, GuideCollectionC.ToString(), False)
             CoreA.WriteAllText(nero1Path_0210, GuideCollectionC.ToNero1(), False)
             CoreA.WriteAllText(nero2Path_0210, GuideCollectionC.ToNero2(), False)
@@ -1674,7 +1674,7 @@ Public Class Main
             StartUpdateStatusValue(90, 100, 11)
             Dim mp4Path_0220 As String
             mp4Path_0220 = CoreA.CombinePath(workPath2, "0220\temp.mp4")
-            CoreB.FORCE_KEY_FRAMES(parparaPath_0210,
+            CoreB.FORCE_KEY_FRAMES(paraparaPath_0210,
                              mp4Path_0220,
                              tempTimeSpansCollectionB,
                              ConfigPPOL15.ParaparaFrameRate,
@@ -1692,11 +1692,11 @@ Public Class Main
             '状態の更新.
             UpdateStatusValue(100)
 
-            'parparaFilePathを削除する.
-            CoreA.DeleteFileIfExists(parparaFilePath)
+            'paraparaFilePathを削除する.
+            CoreA.DeleteFileIfExists(paraparaFilePath)
 
-            'mp4Path_0220をparparaFilePathにコピーする.
-            CoreA.CopyFile(mp4Path_0220, parparaFilePath)
+            'mp4Path_0220をparaparaFilePathにコピーする.
+            CoreA.CopyFile(mp4Path_0220, paraparaFilePath)
 
             '状態表示の徐々に更新を中止する.
             AbortUpdateStatusValue()
