@@ -813,16 +813,16 @@ Public Class Main
         '状態表示の徐々に更新を開始する.
         StartUpdateStatusValue(0, 10, 11)
 
-        Dim temporaryDirectory_0000 As String
+        Dim pptxPath_0000 As String
 
         Dim GuideCollectionA As CoreB.GuideCollection
         Dim guidesPath_0000 As String
 
         '一時ディレクトリのパスを取得する.
-        temporaryDirectory_0000 = CoreA.CombinePath(workPath2, "0000\temp.pptx")
+        pptxPath_0000 = CoreA.CombinePath(workPath2, "0000\temp.pptx")
 
         '一時ディレクトリにプレゼンテーションを保存する.
-        CoreB.SAVE_AS_PPTX(ActivePresentationFilePath, temporaryDirectory_0000)
+        CoreB.SAVE_AS_PPTX(ActivePresentationFilePath, pptxPath_0000)
 
         'マーカーを含めた一時ディレクトリのプレゼンテーションを準備する.
         Dim tempPresentation As Ppt.Presentation = Nothing
@@ -833,7 +833,7 @@ Public Class Main
             '一時ディレクトリのプレゼンテーションファイルを開く.
 
             tempPresentation = CoreA.OpenPresentation( _
-                temporaryDirectory_0000, _
+                pptxPath_0000, _
                 MsoTriState.msoFalse, _
                 MsoTriState.msoFalse, _
                 MsoTriState.msoFalse _
@@ -899,7 +899,7 @@ Public Class Main
         UnpackedPptxPath_0100 = CoreA.CombinePath(workPath2, "0100")
 
         'PowerPointファイルを"0100"に解凍する.
-        CoreB.UNPACK_PPTX(temporaryDirectory_0000, UnpackedPptxPath_0100)
+        CoreB.UNPACK_PPTX(pptxPath_0000, UnpackedPptxPath_0100)
 
         '仮の GIF, BMP, EMF 画像を PNG 形式に修正する.
         CoreB.MODIFY_MEDIA_IMAGES(UnpackedPptxPath_0100)
@@ -1040,7 +1040,7 @@ Public Class Main
 
             Dim videoPath_0000 = CoreA.CombinePath(workPath2, "0000\temp.wmv")
             CoreB.CONVERT_PPTX_TO_VIDEO(
-                temporaryDirectory_0000,
+                pptxPath_0000,
                 videoPath_0000,
                 ConfigPPOL14.UseTimingsAndNarrations,
                 ConfigPPOL14.DefaultSlideDuration,
@@ -1321,15 +1321,15 @@ Public Class Main
 
         StartUpdateStatusValue(0, 10, 11)
 
-        Dim temporaryDirectory_0000 As String
+        Dim pptxPath_0000 As String
 
         Dim GuideCollectionA As CoreB.GuideCollection
         Dim guidesPath_0000 As String
 
         '一時ディレクトリのパスを取得する.
-        temporaryDirectory_0000 = CoreA.CombinePath(workPath2, "0000\temp.pptx")
+        pptxPath_0000 = CoreA.CombinePath(workPath2, "0000\temp.pptx")
         '一時ディレクトリにプレゼンテーションを保存する.
-        CoreB.SAVE_AS_PPTX(ActivePresentationFilePath, temporaryDirectory_0000)
+        CoreB.SAVE_AS_PPTX(ActivePresentationFilePath, pptxPath_0000)
 
         Dim tempPresentation As Ppt.Presentation = Nothing
 
@@ -1338,7 +1338,7 @@ Public Class Main
         Try
             '一時ディレクトリのプレゼンテーションファイルを開く.
             tempPresentation = CoreA.OpenPresentation( _
-                temporaryDirectory_0000, _
+                pptxPath_0000, _
                 MsoTriState.msoFalse, _
                 MsoTriState.msoFalse, _
                 MsoTriState.msoFalse _
@@ -1400,7 +1400,7 @@ Public Class Main
         UnpackedPptxPath_0100 = CoreA.CombinePath(workPath2, "0100")
 
         'PowerPointファイルを"0100"に解凍する.
-        CoreB.UNPACK_PPTX(temporaryDirectory_0000, UnpackedPptxPath_0100)
+        CoreB.UNPACK_PPTX(pptxPath_0000, UnpackedPptxPath_0100)
 
         '仮の GIF, BMP, EMF 画像を PNG 形式に修正する.
         CoreB.MODIFY_MEDIA_IMAGES(UnpackedPptxPath_0100)
@@ -1523,7 +1523,7 @@ Public Class Main
             ' sounds, but written directly as MP4.
             Dim mp4Path_0000 = CoreA.CombinePath(workPath2, "0000\temp.mp4")
             CoreB.CONVERT_PPTX_TO_VIDEO(
-                temporaryDirectory_0000,
+                pptxPath_0000,
                 mp4Path_0000,
                 ConfigPPOL15.UseTimingsAndNarrations,
                 ConfigPPOL15.DefaultSlideDuration,
