@@ -1414,7 +1414,7 @@ Public Class Main
         CoreB.PACK_PPTX(UnpackedPptxPath_0100, pptxPath_0110)
 
         '状態表示の徐々に更新を開始する.
-        StartUpdateStatusValue(10, 60, 55.00000000000001)
+        StartUpdateStatusValue(10, 60, 55)
 
         'tempPptxからtempVideoを作成する.
         Dim videoPath_0110 As String
