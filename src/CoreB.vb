@@ -718,13 +718,12 @@ Public Module CoreB
     ''' becomes "&lt;a:t&gt;x&lt;/a:t&gt;".
     ''' </summary>
     Public Sub SerializeXml(ByVal xmlFilePath As String)
-        Dim xml2, xml3, xml4, xml5 As String
         Dim xml As String = ReadAllText(xmlFilePath)
-        xml2 = Regex.Replace(xml, ">\s+<", "><")
-        xml3 = Regex.Replace(xml2, "\s+<", "<")
-        xml4 = Regex.Replace(xml3, ">\s+", ">")
-        xml5 = Regex.Replace(xml4, "\s+/>", "/>")
-        WriteAllText(xmlFilePath, xml5, False)
+        xml = Regex.Replace(xml, ">\s+<", "><")
+        xml = Regex.Replace(xml, "\s+<", "<")
+        xml = Regex.Replace(xml, ">\s+", ">")
+        xml = Regex.Replace(xml, "\s+/>", "/>")
+        WriteAllText(xmlFilePath, xml, False)
     End Sub
 
     ''' <summary>
