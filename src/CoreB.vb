@@ -2235,7 +2235,7 @@ Public Module CoreB
         ''' </summary>
         Public Overloads Function ToArray() As Byte()
             Dim doramichanKeyValues As New OldDoramichanKeyValueCollection
-            Dim mpegDashData As Byte() = Nothing
+            Dim entryData As Byte() = Nothing
             Using stream As New MemoryStream()
                 Using writer As New BinaryWriter(stream)
                     For i As Integer = 0 To Count - 1
@@ -2248,7 +2248,7 @@ Public Module CoreB
                         doramichanKeyValues.Add(newDoramichanKeyValue)
                     Next
                 End Using
-                mpegDashData = stream.ToArray()
+                entryData = stream.ToArray()
             End Using
 
             Dim doramichanJson As New List(Of String)
@@ -2265,7 +2265,7 @@ Public Module CoreB
                 Using writer As New BinaryWriter(stream)
                     writer.Write(Int32ToBytes(metaData.Length))
                     writer.Write(metaData)
-                    writer.Write(mpegDashData)
+                    writer.Write(entryData)
                 End Using
                 retval = stream.ToArray()
             End Using
